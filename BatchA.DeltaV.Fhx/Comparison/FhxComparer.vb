@@ -42,13 +42,19 @@ Public Class FhxComparer
             r.Status = FhxComparisonStatus.Added
             r.Summary = "Only in current"
         Else
-            ' The same logical identifier as ComparisonWindow passes, so that list and details agree.
-            Dim logical = If(r.ObjectType = Definition, identifier, Nothing)
-            Dim changed = FhxObjectComparer.CompareLines(baseline, baselineObject, current, currentObject, logical).Where(Function(d) d.DifferenceType <> FhxDifferenceType.Unchanged).Count()
+            Dim changed = FhxObjectComparer.CompareLines(baseline, baselineObject, current, currentObject, DetailIdentifier(r)).Where(Function(d) d.DifferenceType <> FhxDifferenceType.Unchanged).Count()
             r.Status = If(changed = 0, FhxComparisonStatus.Unchanged, FhxComparisonStatus.Modified)
             r.Summary = If(changed = 0, "", $"{changed} line(s) changed")
         End If
         Return r
+    End Function
+
+    ''' <summary>
+    ''' The logicalIdentifier for FhxObjectComparer, as ComparisonWindow passes it, so that the list,
+    ''' the details and the reports agree.
+    ''' </summary>
+    Friend Shared Function DetailIdentifier(result As FhxComparisonResult) As String
+        Return If(result.ObjectType = Definition, result.Identifier, Nothing)
     End Function
 
     ''' <summary>

@@ -27,7 +27,7 @@ MODULE_INSTANCE TAG=""tic-101"" CATEGORY=""Control""
   PERIOD=2
   FUNCTION_BLOCK NAME=""LOOP"" DEFINITION=""__BBBB__""
   {
-    MODE=MAN
+    MODE=""<MAN & AUTO>""
   }
   GAIN=2
 }
