@@ -140,10 +140,10 @@ Partial Public Class MainWindow
     End Sub
 
     Private Sub UpdateCounts()
-        _vm.AddedCount = _allResults.Count(Function(r) r.Status = FhxComparisonStatus.Added)
-        _vm.RemovedCount = _allResults.Count(Function(r) r.Status = FhxComparisonStatus.Removed)
-        _vm.ModifiedCount = _allResults.Count(Function(r) r.Status = FhxComparisonStatus.Modified)
-        _vm.UnchangedCount = _allResults.Count(Function(r) r.Status = FhxComparisonStatus.Unchanged)
+        _vm.AddedCount = _allResults.AsEnumerable().Count(Function(r) r.Status = FhxComparisonStatus.Added)
+        _vm.RemovedCount = _allResults.AsEnumerable().Count(Function(r) r.Status = FhxComparisonStatus.Removed)
+        _vm.ModifiedCount = _allResults.AsEnumerable().Count(Function(r) r.Status = FhxComparisonStatus.Modified)
+        _vm.UnchangedCount = _allResults.AsEnumerable().Count(Function(r) r.Status = FhxComparisonStatus.Unchanged)
         _vm.Notify(NameOf(MainViewModel.AddedCount), NameOf(MainViewModel.RemovedCount), NameOf(MainViewModel.ModifiedCount), NameOf(MainViewModel.UnchangedCount), NameOf(MainViewModel.Summary))
     End Sub
 
