@@ -36,6 +36,11 @@ Public Class CompareItem
   End Sub
   Public Property Result As FhxComparisonResult
 
+  ''' <summary>
+  ''' The group whose DisplayName heads the item in the results list.
+  ''' </summary>
+  Public Property Group As CompareGroup
+
   Public ReadOnly Property Name As String
     Get
       Return Result.Identifier
@@ -50,6 +55,12 @@ Public Class CompareItem
   Public ReadOnly Property StatusText As String
     Get
       Return Status.ToString()
+    End Get
+  End Property
+
+  Public ReadOnly Property Summary As String
+    Get
+      Return Result.Summary
     End Get
   End Property
 

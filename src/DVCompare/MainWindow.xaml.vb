@@ -194,7 +194,7 @@ Partial Public Class MainWindow
                 _vm.Groups.Add(targetGroup)
             End If
 
-            targetGroup.Items.Add(New CompareItem With {.Result = result})
+            targetGroup.Items.Add(New CompareItem With {.Result = result, .Group = targetGroup})
         Next
 
         For Each group In _vm.Groups
@@ -216,6 +216,11 @@ Partial Public Class MainWindow
                 group.Items.Add(item)
             Next
         Next
+
+        ' The list shows the groups in order, each headed by its DisplayName above its sorted items.
+        Dim view As New ListCollectionView(_vm.Groups.SelectMany(Function(g) g.Items).ToList())
+        view.GroupDescriptions.Add(New PropertyGroupDescription("Group.DisplayName"))
+        ResultsList.ItemsSource = view
 
         Dim totalCount = _vm.Groups.Sum(Function(g) g.Items.Count)
         _vm.Status = $"{totalCount} comparison item(s) shown."
