@@ -3,7 +3,7 @@ Partial Public Class App
     ''' <summary>
     ''' Set only by a licence that the licence check accepts.
     ''' </summary>
-    Public Property CurrentLicense As LicenseInfo
+    Public ReadOnly Property CurrentLicense As LicenseInfo
 
     ''' <summary>
     ''' Lets the user pick a licence file, hands its text to the licence check and returns the
@@ -20,7 +20,7 @@ Partial Public Class App
         Dim reason As String = Nothing
         Dim license = LicenseCheck.Verify(File.ReadAllText(dlg.FileName), reason)
         If license Is Nothing Then Return "Licence not accepted: " & reason
-        CurrentLicense = license
+        _CurrentLicense = license
         Return "Licence accepted."
     End Function
 End Class
