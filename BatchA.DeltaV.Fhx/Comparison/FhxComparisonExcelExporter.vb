@@ -13,9 +13,9 @@ Public Class FhxComparisonExcelExporter
             WriteRow(summary, 1, {"Baseline", Path.GetFileName(baseline.FilePath)})
             WriteRow(summary, 2, {"Current", Path.GetFileName(current.FilePath)})
             WriteRow(summary, 4, {"Status", "Count"})
-            For i = 0 To FhxReport.CountedStatuses.Length - 1
-                Dim status = FhxReport.CountedStatuses(i)
-                WriteRow(summary, 5 + i, {status.ToString(), results.Where(Function(r) r.Status = status).Count()})
+            Dim counts = FhxReport.CountRows(results)
+            For i = 0 To counts.Count - 1
+                WriteRow(summary, 5 + i, counts(i))
             Next
 
             Dim resultSheet = workbook.Worksheets.Add("Results")

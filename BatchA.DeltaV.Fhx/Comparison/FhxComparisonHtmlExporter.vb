@@ -12,7 +12,7 @@ Public Class FhxComparisonHtmlExporter
         html.Append("<style>body{font-family:sans-serif}table{border-collapse:collapse;margin-bottom:1em}th,td{border:1px solid #ccc;padding:2px 6px;text-align:left;white-space:pre-wrap}</style></head><body>")
         html.Append("<h1>DVCompare report</h1>")
         html.Append($"<p>Baseline: {Encode(Path.GetFileName(baseline.FilePath))}<br>Current: {Encode(Path.GetFileName(current.FilePath))}</p>")
-        AppendTable(html, {"Status", "Count"}, FhxReport.CountedStatuses.Select(Function(s) New Object() {s.ToString(), results.Where(Function(r) r.Status = s).Count()}))
+        AppendTable(html, {"Status", "Count"}, FhxReport.CountRows(results))
         html.Append("<h2>Results</h2>")
         AppendTable(html, FhxReport.ResultColumns, results.Select(AddressOf FhxReport.ResultRow))
 

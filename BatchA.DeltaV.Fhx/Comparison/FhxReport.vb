@@ -2,13 +2,17 @@ Imports BatchA.DeltaV.Fhx.Model
 
 Namespace BatchA.DeltaV.Fhx.Comparison
 ''' <summary>
-''' What the HTML and the Excel report both write: the statuses counted, the columns of each
+''' What the HTML and the Excel report both write: the count of each status, the columns of each
 ''' table, and the difference rows of a Modified result.
 ''' </summary>
 Friend Module FhxReport
-    Friend ReadOnly CountedStatuses As FhxComparisonStatus() = {FhxComparisonStatus.Added, FhxComparisonStatus.Removed, FhxComparisonStatus.Modified, FhxComparisonStatus.Unchanged}
+    Private ReadOnly CountedStatuses As FhxComparisonStatus() = {FhxComparisonStatus.Added, FhxComparisonStatus.Removed, FhxComparisonStatus.Modified, FhxComparisonStatus.Unchanged}
     Friend ReadOnly ResultColumns As String() = {"Object Type", "Identifier", "Status", "Summary"}
     Friend ReadOnly DifferenceColumns As String() = {"Object Type", "Identifier", "Difference", "Property", "Baseline Line", "Baseline", "Current Line", "Current"}
+
+    Friend Function CountRows(results As List(Of FhxComparisonResult)) As List(Of Object())
+        Return CountedStatuses.Select(Function(s) New Object() {s.ToString(), results.Where(Function(r) r.Status = s).Count()}).ToList()
+    End Function
 
     Friend Function ResultRow(result As FhxComparisonResult) As Object()
         Return {result.ObjectType, result.Identifier, result.Status.ToString(), result.Summary}
