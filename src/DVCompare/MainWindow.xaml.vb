@@ -61,6 +61,10 @@ Partial Public Class MainWindow
             ' A load failure is caught below and shown in the status bar instead of closing the
             ' window.
             _baseline = FhxLoader.Load(_baselinePath)
+            ' The last comparison belongs to the previous file, so its results are dropped until
+            ' the next Compare.
+            _allResults = Nothing
+            ResultsList.ItemsSource = Nothing
             _vm.BaselineFileName = Path.GetFileName(_baselinePath)
             _vm.Status = $"Baseline loaded: {_baseline.Objects.Count} objects."
             _vm.Notify(NameOf(MainViewModel.BaselineFileName), NameOf(MainViewModel.Status))
@@ -88,6 +92,8 @@ Partial Public Class MainWindow
 
             _currentPath = dlg.FileName
             _current = FhxLoader.Load(_currentPath)
+            _allResults = Nothing
+            ResultsList.ItemsSource = Nothing
             _vm.CurrentFileName = Path.GetFileName(_currentPath)
             _vm.Status = $"Current file loaded: {_current.Objects.Count} objects."
             _vm.Notify(NameOf(MainViewModel.CurrentFileName), NameOf(MainViewModel.Status))
