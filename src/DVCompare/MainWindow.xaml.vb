@@ -267,8 +267,7 @@ Partial Public Class MainWindow
         Dim item = TryCast(element.DataContext, CompareItem)
         If item Is Nothing Then Return
 
-        Dim result = item.Result
-        Dim dialog As New ComparisonWindow(_baseline, _current, result) With {.Owner = Me}
+        Dim dialog As New ComparisonWindow(_baseline, _current, item.Result) With {.Owner = Me}
         dialog.ShowDialog()
         e.Handled = True
     End Sub
@@ -399,8 +398,7 @@ Partial Public Class MainWindow
             Dim dialog As New AboutWindow With {.Owner = Me}
             dialog.ShowDialog()
         Catch ex As Exception
-            Dim version = AppInfo.GetAppVersionString()
-            MessageBox.Show(Me, $"{version}" & Environment.NewLine & "About dialog is unavailable." & Environment.NewLine & ex.Message, "About DVCompare", MessageBoxButton.OK, MessageBoxImage.Information)
+            MessageBox.Show(Me, AppInfo.GetAppVersionString() & Environment.NewLine & "About dialog is unavailable." & Environment.NewLine & ex.Message, "About DVCompare", MessageBoxButton.OK, MessageBoxImage.Information)
             ' The full exception text goes to the clipboard, since the message box shows only
             ' ex.Message.
             Clipboard.SetText(ex.ToString())
